@@ -13,7 +13,7 @@ Public Class Form_main
     Dim buf_read_index As Integer
     Dim last_seq_no As Long
     Dim last_seq_datetime As DateTime
-    Dim interval As TimeSpan
+    Dim interval As TimeSpan = TimeSpan.FromMinutes(1)
     Dim seq_error As Boolean
     Dim last_seq_no_current As Long
     Dim last_recieved_datetime As DateTime
