@@ -206,6 +206,8 @@ Public Class Form_main
             ' Saves the position before exiting so the next run can request the missing records.
             Call set_ini()
             MsgBox("Arduinoと通信エラー" & vbCr & vbCr & "プログラムを終了します", MsgBoxStyle.Exclamation, "ERROR")
+            ' Closes the lost port, so that closing the form does not write to it.
+            SerialPort1.Close()
             System.Windows.Forms.Application.Exit()
         End Try
     End Sub
