@@ -223,7 +223,9 @@ Public Class Form_main
         Dim i As Integer
         Dim pn As String
 
-        ' Opened for append, so earlier sessions stay in the log.
+        ' Opened for append, so earlier sessions stay in the log. A log still open from before
+        ' (the meter went to sleep, or was not found) is closed first.
+        If file_opened Then file.Close()
         file = My.Computer.FileSystem.OpenTextFileWriter("C:\Users\seldavia\Documents\wattmeter\raw.txt", True)
         file_opened = True
         ' The saved number must fit 0 to 4294967295.
