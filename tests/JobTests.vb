@@ -104,11 +104,17 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub MeterSleeps_PortClosed()
+    Public Sub MeterSleeps_PortClosedAndClickReconnects()
         Using s As New Session()
             Session.Send("w#")
             Thread.Sleep(500)
-            Assert.False(s.Close())
+            s.Click()
+            Session.Expect("S")
+            Session.Send("s#")
+            Session.Send("T#")
+            Session.Expect("t")
+            ' The button already shows the port: wait out the probe's second before closing.
+            Thread.Sleep(1500)
         End Using
     End Sub
 

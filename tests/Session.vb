@@ -28,9 +28,7 @@ Public Class Session
 
     ' Starts the program; the meter answers its probe when answer is set.
     Public Sub New(Optional answer As Boolean = True)
-        Dim message As String = Nothing
-        Do While heard.TryTake(message)
-        Loop
+        Drain()
         Dim before = Application.OpenForms.OfType(Of Form_main)().ToArray()
         program = New Thread(Sub() GetType(Form_main).Assembly.EntryPoint.Invoke(Nothing, {New String() {}}))
         program.SetApartmentState(ApartmentState.STA)
@@ -46,7 +44,17 @@ Public Class Session
                   Return found IsNot Nothing
               End Function)
         Form = found
-        If answer Then Until(Function() Text("Button_connect") = Port)
+        If answer Then
+            Until(Function() Text("Button_connect") = Port)
+            ' The second "S" of the probe.
+            Drain()
+        End If
+    End Sub
+
+    Private Shared Sub Drain()
+        Dim message As String = Nothing
+        Do While heard.TryTake(message)
+        Loop
     End Sub
 
     Public Function Text(control As String) As String
