@@ -8,6 +8,8 @@ Imports Xunit
 
 Public Class JobTests
     Const Separator = "@************************************************"
+    ' A wattmeter.ini whose last record is 100.
+    Const Saved100 = "LAST_SEQ_NO,100" & vbLf & "LAST_SEQ_TIME,2026/12/15 12:00:00" & vbLf
 
     Public Sub New()
         Session.Reset()
@@ -59,7 +61,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub Gap_RequestsResendAndDropsUntilItOrSyncArrives()
-        Session.Reset(ini:="LAST_SEQ_NO,100" & vbLf & "LAST_SEQ_TIME,2026/12/15 12:00:00" & vbLf)
+        Session.Reset(ini:=Saved100)
         Using s As New Session()
             Session.Send("D1x105,1,1#")
             Assert.Equal("d101", Session.Expect("d"))
@@ -71,7 +73,7 @@ Public Class JobTests
         Assert.Equal({"@seq=105 100", "@req=101", "@ 101 100 seq err kaijyo"}, log.Take(3))
         Assert.Equal({"101,3,3"}, Records().Select(Function(r) r.Substring(0, r.LastIndexOf(","c))))
 
-        Session.Reset(ini:="LAST_SEQ_NO,100" & vbLf & "LAST_SEQ_TIME,2026/12/15 12:00:00" & vbLf)
+        Session.Reset(ini:=Saved100)
         Using s As New Session()
             Session.Send("D1x105,1,1#")
             Session.Expect("d")
@@ -218,7 +220,7 @@ Public Class JobTests
     <InlineData(65635, True)>
     <InlineData(65636, False)>
     Public Sub GapWindow(first As Long, gap As Boolean)
-        Session.Reset(ini:="LAST_SEQ_NO,100" & vbLf & "LAST_SEQ_TIME,2026/12/15 12:00:00" & vbLf)
+        Session.Reset(ini:=Saved100)
         Using s As New Session()
             Session.Send("D1x" & first & ",1,1#")
             If gap Then
