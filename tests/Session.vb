@@ -19,6 +19,7 @@ Public Class Session
     Shared ReadOnly heard As New BlockingCollection(Of String)
     Shared WithEvents link As MeterLink
     ReadOnly program As Thread
+    ReadOnly shown As New ManualResetEventSlim()
     Public ReadOnly Form As Form_main
 
     Shared Sub New()
@@ -44,11 +45,18 @@ Public Class Session
                   Return found IsNot Nothing
               End Function)
         Form = found
+        AddHandler Form.Shown, Sub() shown.Set()
         If answer Then
             Until(Function() Text("Button_connect") = Port)
+            WaitForShown()
             ' The second "S" of the probe.
             Drain()
         End If
+    End Sub
+
+    ' Waits until Form_main_Load has ended and the window is shown, as a user sees it.
+    Private Sub WaitForShown()
+        Assert.True(shown.Wait(30000), "the window was not shown")
     End Sub
 
     Private Shared Sub Drain()
@@ -95,6 +103,7 @@ Public Class Session
     Public Function Close() As Boolean
         Dim told = False
         Dim message As String = Nothing
+        WaitForShown()
         For i = 0 To 199
             ' Again now and then, in case the first came while a message box was closing.
             If i Mod 50 = 0 AndAlso Not Form.IsDisposed Then Form.BeginInvoke(New MethodInvoker(AddressOf Form.Close))
@@ -132,7 +141,7 @@ Public Class Session
     Public Shared Sub CutLink()
         Dim pidFile = Environment.GetEnvironmentVariable("WMON_LINK_PID")
         Dim pid = File.ReadAllText(pidFile).Trim()
-        Process.GetProcessById(CInt(pid)).Kill()
+        Process.Start("kill", pid).WaitForExit()
         Until(Function() File.Exists(pidFile) AndAlso File.ReadAllText(pidFile).Trim() <> pid AndAlso File.Exists(Environment.GetEnvironmentVariable("METER_PORT")))
         link = New MeterLink(Environment.GetEnvironmentVariable("METER_PORT"))
     End Sub
