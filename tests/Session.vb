@@ -31,7 +31,14 @@ Public Class Session
     Public Sub New(Optional answer As Boolean = True)
         Drain()
         Dim before = Application.OpenForms.OfType(Of Form_main)().ToArray()
-        program = New Thread(Sub() GetType(Form_main).Assembly.EntryPoint.Invoke(Nothing, {New String() {}}))
+        program = New Thread(Sub()
+                                 Try
+                                     GetType(Form_main).Assembly.EntryPoint.Invoke(Nothing, {New String() {}})
+                                 Catch ex As TargetInvocationException When Form IsNot Nothing AndAlso Form.IsDisposed
+                                     ' Under Mono, Application.Exit from the event thread (job 13) disposes the
+                                     ' window from there, and its own thread can then fail: the program has ended.
+                                 End Try
+                             End Sub)
         program.SetApartmentState(ApartmentState.STA)
         program.IsBackground = True
         program.Start()
