@@ -16,6 +16,7 @@ Public Class Session
     Public Const Port = "/dev/ttyUSB0"
     Public Const LogName = "C:\Users\seldavia\Documents\wattmeter\raw.txt"
     Public Shared ReadOnly IniName As String = AppDomain.CurrentDomain.BaseDirectory & "\wattmeter.ini"
+    Shared ReadOnly MeterPort As String = Environment.GetEnvironmentVariable("METER_PORT")
     Shared ReadOnly heard As New BlockingCollection(Of String)
     Shared WithEvents link As MeterLink
     ReadOnly program As Thread
@@ -24,7 +25,7 @@ Public Class Session
 
     Shared Sub New()
         Call New DataReceivedPump().Start()
-        link = New MeterLink(Environment.GetEnvironmentVariable("METER_PORT"))
+        link = New MeterLink(MeterPort)
     End Sub
 
     ' Starts the program; the meter answers its probe when answer is set.
@@ -54,8 +55,8 @@ Public Class Session
         Form = found
         AddHandler Form.Shown, Sub() shown.Set()
         If answer Then
-            Until(Function() Text("Button_connect") = Port)
             WaitForShown()
+            Assert.Equal(Port, Text("Button_connect"))
             ' The second "S" of the probe.
             Drain()
         End If
@@ -149,8 +150,8 @@ Public Class Session
         Dim pidFile = Environment.GetEnvironmentVariable("WMON_LINK_PID")
         Dim pid = File.ReadAllText(pidFile).Trim()
         Process.Start("kill", pid).WaitForExit()
-        Until(Function() File.Exists(pidFile) AndAlso File.ReadAllText(pidFile).Trim() <> pid AndAlso File.Exists(Environment.GetEnvironmentVariable("METER_PORT")))
-        link = New MeterLink(Environment.GetEnvironmentVariable("METER_PORT"))
+        Until(Function() File.Exists(pidFile) AndAlso File.ReadAllText(pidFile).Trim() <> pid AndAlso File.Exists(MeterPort))
+        link = New MeterLink(MeterPort)
     End Sub
 
     ' Sets the log and wattmeter.ini that the program finds (none where Nothing).
