@@ -200,13 +200,13 @@ Public Class Form_main
                     data_count -= 1
                 End If
             End While
-        Catch ex As System.IO.IOException
+        Catch ex As Exception
             'シリアルポートが切れる、データ異常
             file.Flush()
             ' Saves the position before exiting so the next run can request the missing records.
             Call set_ini()
             MsgBox("Arduinoと通信エラー" & vbCr & vbCr & "プログラムを終了します", MsgBoxStyle.Exclamation, "ERROR")
-            ' Closes the lost port, so that closing the form does not write to it.
+            ' Closes the port, so that closing the form does not write to it when it is lost.
             SerialPort1.Close()
             System.Windows.Forms.Application.Exit()
         End Try

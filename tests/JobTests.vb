@@ -175,7 +175,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub LostPort_SavesShowsErrorAndEnds()
+    Public Sub LostPortOrBadRecord_SavesShowsErrorAndEnds()
         Using s As New Session()
             Session.Send("D1x1,1,1#")
             Session.Until(Function() s.Text("Label_seq") = "Record No=2")
@@ -184,6 +184,15 @@ Public Class JobTests
             s.WaitForClosed()
         End Using
         Assert.Equal("LAST_SEQ_NO,1", Session.Ini()(0))
+        ' A record short of its second channel.
+        Using s As New Session()
+            Session.Send("D1x2,1,1#")
+            Session.Until(Function() s.Text("Label_seq") = "Record No=3")
+            Session.Send("D1x3,1#")
+            s.CloseBox("Arduinoと通信エラー")
+            s.WaitForClosed()
+        End Using
+        Assert.Equal("LAST_SEQ_NO,2", Session.Ini()(0))
     End Sub
 
     <Fact>
