@@ -195,6 +195,7 @@ Public Class Form_main
                         End Select
                     End If
                     buf_read_index = 0
+                    data_count -= 1
                 Else
                     buf_read_index = buf_read_index + 1
                     data_count -= 1

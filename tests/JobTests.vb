@@ -171,6 +171,11 @@ Public Class JobTests
             s.CloseBox("Arduinoが応答しなくなった")
             Assert.StartsWith("1,1,1,", Session.Log().Last())
             Assert.Equal("LAST_SEQ_NO,1", Session.Ini()(0))
+            Assert.True(s.Close(answer:=False))
+        End Using
+        ' Closed while the meter was silent, the program left no read waiting on the port: the
+        ' next start finds the meter.
+        Using s As New Session()
         End Using
     End Sub
 

@@ -106,9 +106,9 @@ Public Class Session
         Until(Function() Form.IsDisposed)
     End Sub
 
-    ' Closes the window as a user would, answering "W#" as the meter does; tells whether the
-    ' program told the meter to sleep.
-    Public Function Close() As Boolean
+    ' Closes the window as a user would, answering "W#" as the meter does unless answer is False;
+    ' tells whether the program told the meter to sleep.
+    Public Function Close(Optional answer As Boolean = True) As Boolean
         Dim told = False
         Dim message As String = Nothing
         WaitForShown()
@@ -118,7 +118,7 @@ Public Class Session
             If program.Join(100) Then Return told
             If heard.TryTake(message) AndAlso message = "W" AndAlso Not told Then
                 told = True
-                Send("w#")
+                If answer Then Send("w#")
             End If
         Next
         Throw New TimeoutException("the program did not close")
