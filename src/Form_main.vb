@@ -343,13 +343,18 @@ Public Class Form_main
         'Arduino異常監視
         Dim elaps As System.TimeSpan
         elaps = DateTime.Now - last_recieved_datetime
-        ' Timer1 fires every 10 s. The alert shows when no bytes have arrived for over 10 s.
+        ' Timer1 fires every 10 s. The alert shows when no bytes have arrived for over 10 s while
+        ' the meter is connected, one box at a time.
         If elaps.TotalSeconds > 10 Then
             If file_opened Then
                 file.Flush()
             End If
             Call set_ini()
-            MsgBox("Arduinoが応答しなくなった" & vbCr & "Arduinoを接続し直してプログラムを再起動", MsgBoxStyle.Exclamation, "ERROR")
+            If server_connected Then
+                Timer1.Enabled = False
+                MsgBox("Arduinoが応答しなくなった" & vbCr & "Arduinoを接続し直してプログラムを再起動", MsgBoxStyle.Exclamation, "ERROR")
+                Timer1.Enabled = True
+            End If
         End If
     End Sub
 End Class

@@ -141,6 +141,9 @@ Public Class JobTests
             Assert.Equal(Color.LightCoral, s.Form.Controls("Button_connect").BackColor)
             Assert.Equal(Separator, Session.Log().Last())
             Assert.Equal("LAST_SEQ_NO,1", Session.Ini()(0))
+            ' The meter sleeps as told: past two ticks of the silent meter alert, no box.
+            Thread.Sleep(22000)
+            Assert.False(Session.BoxShown())
             s.Click()
             Session.Expect("S")
             Session.Send("s#")
