@@ -4,10 +4,8 @@
 Imports System.IO
 
 Module Runner
-    Declare Sub ExitNow Lib "libc" Alias "_exit" (status As Integer)
-
     <STAThread>
-    Sub Main(args As String())
+    Function Main(args As String()) As Integer
         Dim exe = Path.GetFullPath(args(0))
         Dim setup As New AppDomainSetup()
         setup.ApplicationBase = Path.GetDirectoryName(exe) & "/"
@@ -22,7 +20,6 @@ Module Runner
             End Sub)
         closer.IsBackground = True
         closer.Start()
-        ' Mono's own exit would wait for a DataReceived handler still blocked in a read.
-        ExitNow(program.ExecuteAssembly(exe, args.Skip(1).ToArray()))
-    End Sub
+        Return program.ExecuteAssembly(exe, args.Skip(1).ToArray())
+    End Function
 End Module
