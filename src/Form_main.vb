@@ -85,6 +85,7 @@ Public Class Form_main
             data_count = SerialPort1.BytesToRead
             While data_count > 0 And SerialPort1.IsOpen
                 buf_read(buf_read_index) = Chr(SerialPort1.ReadByte())
+                data_count -= 1
                 If buf_read(buf_read_index) = "#" Then
                     ' The text excludes the "#" terminator.
                     s = New String(buf_read, 0, buf_read_index)
@@ -195,10 +196,8 @@ Public Class Form_main
                         End Select
                     End If
                     buf_read_index = 0
-                    data_count -= 1
                 Else
                     buf_read_index = buf_read_index + 1
-                    data_count -= 1
                 End If
             End While
         Catch ex As Exception
