@@ -143,7 +143,7 @@ Public Class JobTests
             Assert.Equal("LAST_SEQ_NO,1", Session.Ini()(0))
             ' The meter sleeps as told: past two ticks of the silent meter alert, no box.
             Thread.Sleep(22000)
-            Assert.False(Session.BoxShown())
+            Assert.Null(Session.Box())
             s.Click()
             Session.Expect("S")
             Session.Send("s#")

@@ -88,16 +88,16 @@ Public Class Session
         Call New Thread(Sub() handler.Invoke(Form, {Nothing, New Microsoft.Win32.PowerModeChangedEventArgs(mode)})).Start()
     End Sub
 
-    ' Whether an "ERROR" box is open.
-    Public Shared Function BoxShown() As Boolean
-        Return Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Text = "ERROR")
+    ' The open "ERROR" box, or Nothing.
+    Public Shared Function Box() As Form
+        Return Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "ERROR")
     End Function
 
     ' Waits for the "ERROR" box, checks that it says message and closes it as OK would.
     Public Sub CloseBox(message As String)
         Dim box As Form = Nothing
         Until(Function()
-                  box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "ERROR")
+                  box = Session.Box()
                   Return box IsNot Nothing
               End Function)
         Dim texts = box.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).Select(Function(f) TryCast(f.GetValue(box), String))
