@@ -64,7 +64,7 @@ Public Class Form_main
         Dim controlThreadDelegatech1 As New WattTotalDelegate(AddressOf Me.Wattch1)
         Dim controlThreadDelegatech2 As New WattTotalDelegate(AddressOf Me.Wattch2)
         Dim controlThreadDelegate_seq As New SeqDelegate(AddressOf Me.seq)
-        Dim x As Integer
+        Dim pair_count As Integer
         Dim str_ch1 As String = ""
         Dim str_ch2 As String = ""
         Dim watt_total As String = ""
@@ -107,7 +107,7 @@ Public Class Form_main
                                 ' sequence number from character 4. For example,
                                 ' "D2x57,10,20,30,40" gives two records: 57 with 10 and 20, and 58
                                 ' with 30 and 40.
-                                x = Integer.Parse(Mid(str_buf(0), 2, 1))
+                                pair_count = Integer.Parse(Mid(str_buf(0), 2, 1))
                                 Dim seq_no As Long = Long.Parse(Mid(str_buf(0), 4))
                                 If first_data Then
                                     first_data = False
@@ -136,7 +136,7 @@ Public Class Form_main
                                     file.WriteLine("@ " & seq_no & " " & last_seq_no & " seq err kaijyo")
                                     seq_error = False
                                 End If
-                                For i = 1 To x
+                                For i = 1 To pair_count
                                     'デリミタでデータ分割
                                     str_ch1 = str_buf(i * 2 - 1)
                                     str_ch2 = str_buf(i * 2)
@@ -167,9 +167,9 @@ Public Class Form_main
                                     End If
                                     ' This is the value set_ini saves.
                                     last_seq_no_current = seq_no
-                                    ' Each pair advances the number, so one message covers x
-                                    ' consecutive records. The label then shows the next expected
-                                    ' number.
+                                    ' Each pair advances the number, so one message covers
+                                    ' pair_count consecutive records. The label then shows the next
+                                    ' expected number.
                                     seq_no = seq_no + 1
                                 Next
                                 ' DataReceived runs on a worker thread, so labels are updated
