@@ -36,8 +36,8 @@ Public Class Session
                                  Try
                                      GetType(Form_main).Assembly.EntryPoint.Invoke(Nothing, {New String() {}})
                                  Catch ex As TargetInvocationException When Form IsNot Nothing AndAlso Form.IsDisposed
-                                     ' Under Mono, Application.Exit from the event thread (job 13) disposes the
-                                     ' window from there, and its own thread can then fail: the program has ended.
+                                     ' Under Mono, Application.Exit from the event thread (on a serial error) disposes
+                                     ' the window from there, and its own thread can then fail: the program has ended.
                                  End Try
                              End Sub)
         program.SetApartmentState(ApartmentState.STA)

@@ -1,4 +1,4 @@
-' One test a job of ../shared/JOBS.md, then the rules that they rest on.
+' The program's work, driven through its window and the meter's line, then the rules it rests on.
 Imports System.Drawing
 Imports System.Globalization
 Imports System.IO
@@ -6,7 +6,7 @@ Imports System.Threading
 Imports Microsoft.Win32
 Imports Xunit
 
-Public Class JobTests
+Public Class Form_mainTests
     Const Separator = "@************************************************"
     ' A wattmeter.ini whose last record is 100.
     Const Saved100 = "LAST_SEQ_NO,100" & vbLf & "LAST_SEQ_TIME,2026/12/15 12:00:00" & vbLf
